@@ -242,7 +242,7 @@ Class Session
             End Using
         Catch ex As Exception
             ' An ERROR token of class 16 and DONE with its error bit: SqlClient raises SqlException.
-            Dim message = ex.Message
+            Dim message = If(TryCast(ex, PostgresException)?.MessageText, ex.Message)
             w.Write(CByte(&HAA))
             w.Write(CUShort(4 + 1 + 1 + 2 + message.Length * 2 + 1 + 1 + 4))
             w.Write(50000)
