@@ -337,21 +337,25 @@ Class Session
     ''' <summary>Begin, commit and rollback, answered with ENVCHANGE 8, 9 or 10.</summary>
     Private Sub TransactionRequest(data As Byte())
         Dim request = BitConverter.ToUInt16(data, BitConverter.ToInt32(data, 0))
-        Dim current = {CByte(8)}.Concat(BitConverter.GetBytes(descriptor)).ToArray()
         Select Case request
             Case 5
                 transaction = pg.BeginTransaction()
                 descriptor += 1
-                EnvChange(8, {CByte(8)}.Concat(BitConverter.GetBytes(descriptor)).ToArray(), {0})
+                EnvChange(8, DescriptorBytes(), {0})
             Case 7, 8
                 If request = 7 Then transaction.Commit() Else transaction.Rollback()
                 transaction = Nothing
-                EnvChange(If(request = 7, 9, 10), {0}, current)
+                EnvChange(If(request = 7, 9, 10), {0}, DescriptorBytes())
             Case Else
                 Throw New NotSupportedException("transaction request " & request)
         End Select
         Done(&HFD, 0, 0)
     End Sub
+
+    ''' <summary>The current transaction's descriptor as B_VARBYTE.</summary>
+    Private Function DescriptorBytes() As Byte()
+        Return {CByte(8)}.Concat(BitConverter.GetBytes(descriptor)).ToArray()
+    End Function
 
     Private Sub EnvChange(type As Byte, newValue As Byte(), oldValue As Byte())
         w.Write(CByte(&HE3))
