@@ -76,7 +76,7 @@ Public Class FacturaAPagar
             codigo_proveedor & ", " & _
             codigo_comprobante & ", " & _
             "@numero_compra, " & _
-            "'" & fecha_compra & "', " & _
+            "@fecha_compra, " & _
             "@numresponsable, " & _
             codigo_empresa & ", " & _
             "@cotizacion1, " & _
@@ -93,6 +93,7 @@ Public Class FacturaAPagar
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@numero_compra", If(numero_compra, ""))
             cmd.Parameters.AddWithValue("@numresponsable", If(numresponsable, ""))
+            cmd.Parameters.AddWithValue("@fecha_compra", fecha_compra)
             ' Unlike the instalment and VAT amounts, the header totals and rates go to Numero
             ' without conversion. They must already use a point as the decimal mark, or
             ' Decimal.Parse throws and the whole insert is rolled back.
@@ -176,7 +177,7 @@ Public Class FacturaAPagar
                     codigo_moneda & ", " & _
                     codigo_proveedor & ", " & _
                     codigo_sucursal & ",  " & _
-                    "'" & fecha_compra & "', " & _
+                    "@fecha_compra, " & _
                     "@concepto, " & _
                     "@importe, " & _
                     codigo_usuario & "," & codigo_empresa & ", getdate (), " & _
@@ -187,6 +188,7 @@ Public Class FacturaAPagar
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@concepto", If(conceptoOP, ""))
+            cmd.Parameters.AddWithValue("@fecha_compra", fecha_compra)
             cmd.Parameters.AddWithValue("@importe", Numero(total_compra))
             cmd.Parameters.AddWithValue("@cotizacion1", Numero(cotizacion1))
             cmd.Parameters.AddWithValue("@cotizacion2", Numero(cotizacion2))
@@ -204,6 +206,7 @@ Public Class FacturaAPagar
                 myTrans.Commit()
             Else
                 myTrans.Rollback("ComprobanteCompras")
+                Return 0
             End If
             Return codcompras
         Catch ex As Exception
@@ -312,7 +315,7 @@ Public Class FacturaAPagar
             "CODPROVEEDOR = " & codigo_proveedor & ", " & _
                    "CODCOMPROBANTE = " & codigo_comprobante & ", " & _
             "NUMCOMPRA = @numero_compra, " & _
-                   "FECHACOMPRA = '" & fecha_compra & "', " & _
+                   "FECHACOMPRA = @fecha_compra, " & _
                    "COTIZACION1 = @cotizacion1, " & _
                    "COTIZACION2 = @cotizacion2, " & _
                    "TOTALEXENTA = @total_exenta, " & _
@@ -326,6 +329,7 @@ Public Class FacturaAPagar
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@numero_compra", If(numero_compra, ""))
+            cmd.Parameters.AddWithValue("@fecha_compra", fecha_compra)
             cmd.Parameters.AddWithValue("@cotizacion1", Numero(cotizacion1))
             cmd.Parameters.AddWithValue("@cotizacion2", Numero(cotizacion2))
             cmd.Parameters.AddWithValue("@total_exenta", Numero(total_exenta))
@@ -340,7 +344,7 @@ Public Class FacturaAPagar
             ' The payment order is updated in place rather than recreated, so it keeps its
             ' NROORDEN. Its amount follows the new invoice total.
             sql = "UPDATE ORDENPAGO SET CODSUCURSAL = " & codigo_sucursal & ", CODPROVEEDOR = " & codigo_proveedor & ", " & _
-                  " FECORDEN = '" & fecha_compra & "', CODMONEDA = " & codigo_moneda & ", COTIZACION1 = @cotizacion1, COTIZACION2 = @cotizacion2, " & _
+                  " FECORDEN = @fecha_compra, CODMONEDA = " & codigo_moneda & ", COTIZACION1 = @cotizacion1, COTIZACION2 = @cotizacion2, " & _
                   " IMPORTE = @importe, FECGRA = GETDATE(), Concepto = @concepto WHERE CODCOMPRA = " & cod_compra & ""
             cmd.CommandText = sql
             cmd.Parameters.Clear()
@@ -348,6 +352,7 @@ Public Class FacturaAPagar
             cmd.Parameters.AddWithValue("@cotizacion2", Numero(cotizacion2))
             cmd.Parameters.AddWithValue("@importe", Numero(total_compra))
             cmd.Parameters.AddWithValue("@concepto", If(DescripcionTipoGasto, ""))
+            cmd.Parameters.AddWithValue("@fecha_compra", fecha_compra)
             cmd.ExecuteNonQuery()
 
             sql = ""
@@ -397,6 +402,7 @@ Public Class FacturaAPagar
                 myTrans.Commit()
             Else
                 myTrans.Rollback("ComprobanteCompras")
+                Return False
             End If
             Return True
 
@@ -478,7 +484,7 @@ Public Class FacturaAPagar
 
     ''' <summary>
     ''' The reader is returned still open. The caller owns it and must close it. It was opened
-    ''' without CommandBehavior.CloseConnection, so closing it does not close cnn.
+    ''' with CommandBehavior.CloseConnection, so closing it closes cnn too.
     ''' </summary>
     Public Function drfaccob(ByVal codigo_compra As Int64) As SqlDataReader
         ser = New BD.ABD
@@ -492,7 +498,7 @@ Public Class FacturaAPagar
               "where f.codcompra = " & codigo_compra & " "
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 

@@ -53,6 +53,11 @@ Public Class FacturaAPagarTests
         Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM FACTURAPAGAR WHERE IMPORTECUOTA <> SALDOCUOTA AND CODCOMPRA = " & codigo)))
         Assert.Equal(1234567.5D, CDec(Valor("SELECT IMPORTE FROM ORDENPAGO WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(112233.41D, CDec(Valor("SELECT IMPUESTO FROM MAGICIVA WHERE CODCOMPRA = " & codigo)))
+        ' A client whose short dates put the month first stores the same date
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        codigo = Insertar()
+        Assert.Equal("15/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECHACOMPRA, 103) FROM COMPRAS WHERE CODCOMPRA = " & codigo))
+        Assert.Equal("15/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECORDEN, 103) FROM ORDENPAGO WHERE CODCOMPRA = " & codigo))
     End Sub
 
     <Fact>
@@ -98,6 +103,13 @@ Public Class FacturaAPagarTests
         Assert.Equal(1L, CLng(Valor("SELECT COUNT(*) FROM FACTURAPAGAR WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(1L, CLng(Valor("SELECT COUNT(*) FROM MAGICIVA WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(2L, CLng(Valor("SELECT CODIVA FROM MAGICIVA WHERE CODCOMPRA = " & codigo)))
+        ' A client whose short dates put the month first stores the day it means
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Assert.True(factura.Modificar(1, codigo, 2, 1, 1, 1, 1, 1, "001-001-0000002", New Date(2026, 12, 5), "7300", "1",
+                                      "0", "500.25", "45.48", "500.25", "0", "R01",
+                                      Cuotas({1, "500,25", "20/01/2027"}), 1, "1", Iva({2, "500,25", "23,82"}), "Servicios"))
+        Assert.Equal("05/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECHACOMPRA, 103) FROM COMPRAS WHERE CODCOMPRA = " & codigo))
+        Assert.Equal("05/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECORDEN, 103) FROM ORDENPAGO WHERE CODCOMPRA = " & codigo))
     End Sub
 
     <Fact>
@@ -151,6 +163,10 @@ Public Class FacturaAPagarTests
                                       "0", "1234567.50", "112233.41", "1234567.50", "0", "R01",
                                       leidas, 1, "1", Iva({1, "1.234.567,50", "112.233,41"}), "Mercaderías"))
         Assert.True(factura.ComparaSaldo(codigo, 1234567.5D, 1))
+        ' Closing the reader closes the connection that drfaccob opened
+        factura.drfaccob(codigo).Close()
+        Dim cnn = GetType(FacturaAPagar).GetField("cnn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal(ConnectionState.Closed, CType(cnn.GetValue(factura), SqlConnection).State)
     End Sub
 
     <Fact>
