@@ -92,9 +92,10 @@ Public Class FacturaAPagarTests
     Public Sub ModificarReemplazaCabeceraCuotasEIvaYConservaLaOrden()
         Dim codigo = Insertar()
         Dim orden = Valor("SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & codigo)
-        Assert.True(factura.Modificar(1, codigo, 2, 1, 1, 1, 1, 1, "001-001-0000002", New Date(2026, 12, 20), "7300", "1",
-                                      "0", "500.25", "45.48", "500.25", "0", "R01",
-                                      Cuotas({1, "500,25", "20/01/2027"}), 1, "1", Iva({2, "500,25", "23,82"}), "Servicios"))
+        Dim modificar = Function(fecha As Date) factura.Modificar(1, codigo, 2, 1, 1, 1, 1, 1, "001-001-0000002", fecha, "7300", "1",
+                                                                  "0", "500.25", "45.48", "500.25", "0", "R01",
+                                                                  Cuotas({1, "500,25", "20/01/2027"}), 1, "1", Iva({2, "500,25", "23,82"}), "Servicios")
+        Assert.True(modificar(New Date(2026, 12, 20)))
         Assert.Equal(2L, CLng(Valor("SELECT CODMONEDA FROM COMPRAS WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(500.25D, CDec(Valor("SELECT TOTALCOMPRA FROM COMPRAS WHERE CODCOMPRA = " & codigo)))
         Assert.Equal(orden, Valor("SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & codigo))
@@ -105,9 +106,7 @@ Public Class FacturaAPagarTests
         Assert.Equal(2L, CLng(Valor("SELECT CODIVA FROM MAGICIVA WHERE CODCOMPRA = " & codigo)))
         ' A client whose short dates put the month first stores the day it means
         Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
-        Assert.True(factura.Modificar(1, codigo, 2, 1, 1, 1, 1, 1, "001-001-0000002", New Date(2026, 12, 5), "7300", "1",
-                                      "0", "500.25", "45.48", "500.25", "0", "R01",
-                                      Cuotas({1, "500,25", "20/01/2027"}), 1, "1", Iva({2, "500,25", "23,82"}), "Servicios"))
+        Assert.True(modificar(New Date(2026, 12, 5)))
         Assert.Equal("05/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECHACOMPRA, 103) FROM COMPRAS WHERE CODCOMPRA = " & codigo))
         Assert.Equal("05/12/2026", Valor("SELECT CONVERT(VARCHAR(10), FECORDEN, 103) FROM ORDENPAGO WHERE CODCOMPRA = " & codigo))
     End Sub
