@@ -14,15 +14,7 @@ Public Class FacturaAPagar
     Dim cnn As SqlConnection
     Dim ser As New BD.ABD
     Dim max As New Funcion.Funcion
-    Dim sentFuncion As New Funcion.Funcion
-    Dim sentFuncion2 As New Funcion.Cadenas()
-    Dim codA As Int64
-    Dim costo_promedio As Decimal
     Dim ds As DataSet
-    Dim myTrans As SqlTransaction
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha As Date
-    Dim b As Date
 #End Region
 
 #Region "Métodos"
@@ -42,15 +34,10 @@ Public Class FacturaAPagar
         cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim cmd As SqlCommand = cnn.CreateCommand
-        Dim FECHAST As String = Nothing
-        Dim FECHAPM As String = Nothing
-        Dim FECHAAM As String = Nothing
-        Dim FECHABM As String = Nothing
         ' The key passed in as codcompras is discarded and replaced here; a result of 0 is raised
         ' to 1. This runs before BeginTransaction, so its command does not have to be enlisted in
         ' the transaction.
         codcompras = max.MaximoMas1("CODCOMPRA", "COMPRAS", cnn)
-        costo_promedio = 0
         If codcompras = 0 Then
             codcompras = 1
         End If
@@ -113,11 +100,6 @@ Public Class FacturaAPagar
             If ModalidadPago = 1 Then
                 Dim i As Integer
                 For i = 0 To detpaganza.Rows.Count - 1
-
-                    FECHAST = Nothing
-                    FECHAPM = Nothing
-                    FECHAAM = Nothing
-                    FECHABM = Nothing
 
                     ' Instalment amounts come in the es-PY text form. Removing the dots and then
                     ' turning the comma into a point gives invariant text: "1.234.567,50" becomes
@@ -297,10 +279,6 @@ Public Class FacturaAPagar
         cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim cmd As SqlCommand = cnn.CreateCommand
-        Dim FECHAST As String = Nothing
-        Dim FECHAPM As String = Nothing
-        Dim FECHAAM As String = Nothing
-        Dim FECHABM As String = Nothing
 
         Dim myTrans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ComprobanteCompras")
         cmd.Connection = cnn
@@ -366,11 +344,6 @@ Public Class FacturaAPagar
             If ModalidadPago = 1 Then
                 Dim i As Integer
                 For i = 0 To detpaganza.Rows.Count - 1
-
-                    FECHAST = Nothing
-                    FECHAPM = Nothing
-                    FECHAAM = Nothing
-                    FECHABM = Nothing
 
                     Dim importe As String = detpaganza.Rows(i).Item("importe")
                     importe = importe.Replace(".", "")
@@ -557,7 +530,6 @@ Public Class FacturaAPagar
         Try
             cmd = New SqlCommand(sql, cnn)
             dr = cmd.ExecuteReader
-            Dim decimales As Decimal
             ' If the company has no default currency, Read returns False and reading DECIMALES
             ' throws. The Catch then shows the error and the function returns its default, False.
             dr.Read()

@@ -20,7 +20,4 @@ Namespace Funcion
         End Function
 
     End Class
-
-    Public Class Cadenas
-    End Class
 End Namespace
