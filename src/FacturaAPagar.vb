@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.String
 Imports System.Globalization
 ''' <summary>
 ''' Data access for purchase invoices. Each public method opens its own connection through ser.Abrir
@@ -31,7 +30,6 @@ Public Class FacturaAPagar
             ByVal total_descuento As String, ByVal numresponsable As String, ByVal Estado As String, _
             ByVal detpaganza As DataTable, ByVal tipoGasto As Int64, ByVal ModalidadPago As String, ByVal detalle_tabla_iva As DataTable, ByVal DescripcionTipoGasto As String) As Int64
 
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim cmd As SqlCommand = cnn.CreateCommand
         ' The key passed in as codcompras is discarded and replaced here; a result of 0 is raised
@@ -123,7 +121,6 @@ Public Class FacturaAPagar
                 Next
             End If
 
-            Dim conceptoOP As String = DescripcionTipoGasto
             Dim estadoOP As Int64 = 0
             Dim NumOrdenPago As Int64
 
@@ -169,7 +166,7 @@ Public Class FacturaAPagar
                     codcompras & ")"
             cmd.CommandText = sql
             cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@concepto", If(conceptoOP, ""))
+            cmd.Parameters.AddWithValue("@concepto", If(DescripcionTipoGasto, ""))
             cmd.Parameters.AddWithValue("@fecha_compra", fecha_compra)
             cmd.Parameters.AddWithValue("@importe", Numero(total_compra))
             cmd.Parameters.AddWithValue("@cotizacion1", Numero(cotizacion1))
@@ -214,7 +211,6 @@ Public Class FacturaAPagar
     Public Function eliminar(ByVal cod_compra As Int64, _
                              ByVal codigo_sucursal As Int64, ByVal detpaganza As DataTable) As Boolean
 
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim myTrans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ComprobanteCompras")
@@ -276,7 +272,6 @@ Public Class FacturaAPagar
     ByVal total_iva As String, ByVal total_compra As String, ByVal total_descuento As String, ByVal numresponsable As String, _
     ByVal detpaganza As DataTable, ByVal TipoGasto As Int64, ByVal ModalidadPago As String, ByVal detalle_tabla_iva As DataTable, ByVal DescripcionTipoGasto As String) As Boolean
 
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim cmd As SqlCommand = cnn.CreateCommand
 
@@ -402,9 +397,7 @@ Public Class FacturaAPagar
 
     '/////////////////////////////////////////////////////Recorrer los systemcodigo_de_busqueda///////////////////////////
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Int64) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
-        da = New SqlDataAdapter
         sql = ""
         ' Only invoices whose ESTADO is 5 are listed, limited to the given company.
         sql = "select codcompra from compras where codempresa = " & codigo_empresa & " and estado = 5"
@@ -416,9 +409,7 @@ Public Class FacturaAPagar
     End Function
 
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Int64, ByVal codigo_empresa As Int64) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
-        da = New SqlDataAdapter
         sql = ""
         ' Supplier, currency, branch, voucher type and responsable are inner joins. An invoice
         ' missing any of them is not returned at all. Cost centre and expense type are subqueries
@@ -469,13 +460,9 @@ Public Class FacturaAPagar
         sql = "select f.codcompra, f.numerocuota as cuota, f.importecuota as importe, " & _
               "CONVERT(VARCHAR(10), f.fechavcto,103) as vencimiento from facturapagar f " & _
               "where f.codcompra = " & codigo_compra & " "
-        Try
-            cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
-        Finally
-
-        End Try
+        cmd = New SqlCommand(sql, cnn)
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+        Return dr
 
     End Function
 
@@ -602,8 +589,6 @@ Public Class FacturaAPagar
             ' then rolls back its own transaction.
             MsgBox(ex.Message)
             Return False
-        Finally
-
         End Try
         Return True
     End Function
@@ -612,9 +597,7 @@ Public Class FacturaAPagar
     '///////////////////////////////////////////// Recorrer DescripcionDetalleMIVA //////////////////////////////////////////
 
     Public Function DsRecorrerDescripcionMIVA(Optional ByVal Codigo_ConCompras As String = "", Optional ByVal Codigo_ConVentas As String = "", Optional ByVal Codigo_Compras As String = "") As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
-        da = New SqlDataAdapter
         sql = ""
         ' The same selection rule as InsertardetalleMIVA applies: a later non-empty code overrides
         ' an earlier one, so Codigo_Compras wins. Only that form returns MagicIVA.codcompra. With
