@@ -173,15 +173,15 @@ Public Class FacturaAPagar
             cmd.Parameters.AddWithValue("@cotizacion2", Numero(cotizacion2))
             cmd.ExecuteNonQuery()
 
-            Dim cod As Boolean
+            Dim ivaGuardado As Boolean
             ' The VAT rows are keyed by CODCOMPRA: codcompras is passed as the third code and
             ' converted to text. The two empty codes keep the other INSERT forms from being
             ' chosen.
-            cod = InsertardetalleMIVA(detalle_tabla_iva, myTrans, cnn, cmd, "", "", codcompras)
+            ivaGuardado = InsertardetalleMIVA(detalle_tabla_iva, myTrans, cnn, cmd, "", "", codcompras)
 
             ' A False result means a VAT row failed. Nothing from this call is kept in that case,
             ' including the COMPRAS, instalment and order rows.
-            If cod = True Then
+            If ivaGuardado = True Then
                 myTrans.Commit()
             Else
                 myTrans.Rollback("ComprobanteCompras")
@@ -363,10 +363,10 @@ Public Class FacturaAPagar
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
-            Dim cod2 As Boolean
-            cod2 = Me.InsertardetalleMIVA(detalle_tabla_iva, myTrans, cnn, cmd, "", "", cod_compra)
+            Dim ivaGuardado As Boolean
+            ivaGuardado = Me.InsertardetalleMIVA(detalle_tabla_iva, myTrans, cnn, cmd, "", "", cod_compra)
 
-            If cod2 = True Then
+            If ivaGuardado = True Then
                 myTrans.Commit()
             Else
                 myTrans.Rollback("ComprobanteCompras")
