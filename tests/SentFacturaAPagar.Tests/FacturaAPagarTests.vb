@@ -1,5 +1,5 @@
-' The jobs of FacturaAPagar against the database that App.config names ("BD"), with the sample
-' data of examples/datos.sql for company 1. One class, so the tests run one at a time.
+' The public methods of FacturaAPagar against the database that App.config names ("BD"), with the
+' sample data of examples/datos.sql for company 1. One class, so the tests run one at a time.
 Public Class FacturaAPagarTests
     Private ReadOnly factura As New FacturaAPagar
 
